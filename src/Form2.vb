@@ -1,0 +1,3 @@
+Public Class Form2
+    Public Property ConnectionType As UShort
+End Class
