@@ -200,6 +200,8 @@ Public Class RS232
     ' Raises the data events when data is received in serial buffer (up to CR)
     Private Sub MyTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyTimer.Elapsed
         Dim slen As Integer = 0
+        ' Mono's SerialPort never raises DataReceived, so the tick hands on what the port holds.
+        If MySerialPort.IsOpen AndAlso MySerialPort.BytesToRead > 0 Then MySerialPortDataReceived(MySerialPort, Nothing)
         If Len(RSInMsg) = 0 Then Exit Sub       ' empty buffer, nothing to do'
 
         ' Given "OK" CR CR "RING" CR "+CL", the first pass raises 1 for "OK", the second removes

@@ -2,14 +2,20 @@
 ''' Each test drives a new Form1 as a user would, on the one UI thread, and hides the forms when it
 ''' ends. No test closes Form1: its FormClosing ends the whole process.
 ''' </summary>
+<Collection("serial line")>
 Public Class Form1Tests
     Implements IClassFixture(Of UiThread), IDisposable
 
     Private ReadOnly Ui As UiThread
+    Private ReadOnly Line As TestLine
     Private ReadOnly Main As Form1
+    ' The stand-ins that stubs/start runs: the modem's line and the remote unit's port.
+    Private Const ModemLine = "/dev/ttyUSB0"
+    Private Const NetworkPort = 5555
 
-    Public Sub New(ui As UiThread)
+    Public Sub New(ui As UiThread, line As TestLine)
         Me.Ui = ui
+        Me.Line = line
         Main = ui.On(Function()
                          Dim f As New Form1()
                          f.Show()
@@ -38,6 +44,32 @@ Public Class Form1Tests
         Return Ui.OpenForm2()
     End Function
 
+    ''' <summary>Cancel as a user would; returns the last command that the modem stand-in heard.</summary>
+    Private Function Cancel() As String
+        Ui.On(Sub() Main.Button2.PerformClick())
+        Thread.Sleep(300)
+        Ui.On(Sub()
+                  Assert.Equal("Select Com port", Main.Label3.Text)
+                  Assert.False(Main.ComboBox1.Visible)
+                  Assert.False(Main.Button2.Enabled)
+              End Sub)
+        Return IO.File.ReadAllLines(Environment.GetEnvironmentVariable("MODEM_LOG")).Last()
+    End Function
+
+    Private Sub PickMethod(method As Integer, Optional entry As String = "")
+        Pick(ModemLine)
+        Ui.On(Sub()
+                  Main.ComboBox1.SelectedIndex = method
+                  Main.TextBox1.Text = entry
+              End Sub)
+    End Sub
+
+    ''' <summary>Clicks a button that opens a message box; answers the box and returns its text.</summary>
+    Private Function ClickAndAnswer(button As Button) As String
+        button.BeginInvoke(New Action(AddressOf button.PerformClick))
+        Return Ui.AnswerMessageBox()
+    End Function
+
     <Fact>
     Public Sub StartListsThePortsThenVpnAndOffline()
         Dim expected = IO.Ports.SerialPort.GetPortNames().Concat({"Use VPN net", "Work offline"})
@@ -53,7 +85,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub PickingAPortOffersTheFourMethods()
-        Pick(IO.Ports.SerialPort.GetPortNames().First())
+        Pick(ModemLine)
         Ui.On(Sub()
                   Assert.Equal("Select Communication Method", Main.Label1.Text)
                   Assert.True(Main.ComboBox1.Visible)
@@ -78,5 +110,76 @@ Public Class Form1Tests
         Dim second = WaitForForm2()
         Assert.Equal(CUShort(4), second.ConnectionType)
         Assert.Null(second.Tag)
+    End Sub
+
+    <Fact>
+    Public Sub LocalRsProbesWithTsAndOpensForm2()
+        PickMethod(0)
+        Connect()
+        Dim second = WaitForForm2()
+        Assert.Equal(CUShort(0), second.ConnectionType)
+        Assert.IsType(Of RS232)(second.Tag)
+        Assert.Equal("TS", Cancel())
+    End Sub
+
+    <Theory>
+    <InlineData(1, "0123456789", "ATH")>
+    <InlineData(2, "127.0.0.1:5555", "AT+CIPSHUT")>
+    Public Sub ModemConnectsThenCancelHangsUp(method As Integer, entry As String, hangUp As String)
+        PickMethod(method, entry)
+        Connect()
+        Assert.Equal(CUShort(method), WaitForForm2().ConnectionType)
+        Assert.Equal(hangUp, Cancel())
+    End Sub
+
+    <Fact>
+    Public Sub VpnProbesTheUnitThenCancelAborts()
+        Pick("Use VPN net")
+        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & NetworkPort)
+        Connect()
+        Dim second = WaitForForm2()
+        Assert.Equal(CUShort(3), second.ConnectionType)
+        Assert.IsType(Of Net.Sockets.Socket)(second.Tag)
+        Assert.Equal("User abort", ClickAndAnswer(Main.Button2))
+    End Sub
+
+    <Fact>
+    Public Sub LocalRsWithNoReplyResendsThreeTimesThenGivesUp()
+        Pick(TestLine.Near)
+        Ui.On(Sub() Main.ComboBox1.SelectedIndex = 0)
+        Connect()
+        Assert.Equal("No answer from modem", Ui.AnswerMessageBox())
+        Assert.Equal("TS" & vbCrLf & vbCrLf & vbCrLf & vbCrLf, Line.Heard())
+        Ui.WaitFor(Function() Not Main.Button2.Enabled AndAlso Main.Label3.Text = "Select Com port", "the form reset")
+    End Sub
+
+    <Fact>
+    Public Sub CsdNeedsATenDigitNumber()
+        PickMethod(1, "01234x6789")
+        Assert.Equal("Check the tel. number", ClickAndAnswer(Main.Button1))
+    End Sub
+
+    <Fact>
+    Public Sub IpAndPortEntryIsChecked()
+        PickMethod(2)
+        For Each check In {({"127.0.0:80", "Check the IP number"}), ({"127.0.0.1:8a", "Check port number"}), ({"127.0.0.1:65536", "Check the Port number"})}
+            Ui.On(Sub() Main.TextBox1.Text = check(0))
+            Assert.Equal(check(1), ClickAndAnswer(Main.Button1))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub VpnReportsARefusedOrUnparsableAddress()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim closedPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        Pick("Use VPN net")
+        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & closedPort)
+        Connect()
+        Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
+        Pick("Use VPN net")
+        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.300:80")
+        Assert.Equal("Can't open connection ", ClickAndAnswer(Main.Button1))
     End Sub
 End Class
