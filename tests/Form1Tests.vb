@@ -44,15 +44,16 @@ Public Class Form1Tests
         Return Ui.OpenForm2()
     End Function
 
+    ''' <summary>Waits until the form is back at its start: the port list, Cancel disabled.</summary>
+    Private Sub WaitForReset()
+        Ui.WaitFor(Function() Not Main.Button2.Enabled AndAlso Main.Label3.Text = "Select Com port" AndAlso Not Main.ComboBox1.Visible, "the form reset")
+    End Sub
+
     ''' <summary>Cancel as a user would; returns the last command that the modem stand-in heard.</summary>
     Private Function Cancel() As String
         Ui.On(Sub() Main.Button2.PerformClick())
+        WaitForReset()
         Thread.Sleep(300)
-        Ui.On(Sub()
-                  Assert.Equal("Select Com port", Main.Label3.Text)
-                  Assert.False(Main.ComboBox1.Visible)
-                  Assert.False(Main.Button2.Enabled)
-              End Sub)
         Return IO.File.ReadAllLines(Environment.GetEnvironmentVariable("MODEM_LOG")).Last()
     End Function
 
@@ -150,7 +151,7 @@ Public Class Form1Tests
         Connect()
         Assert.Equal("No answer from modem", Ui.AnswerMessageBox())
         Assert.Equal("TS" & vbCrLf & vbCrLf & vbCrLf & vbCrLf, Line.Heard())
-        Ui.WaitFor(Function() Not Main.Button2.Enabled AndAlso Main.Label3.Text = "Select Com port", "the form reset")
+        WaitForReset()
     End Sub
 
     <Fact>
@@ -178,6 +179,7 @@ Public Class Form1Tests
         Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & closedPort)
         Connect()
         Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
+        WaitForReset()
         Pick("Use VPN net")
         Ui.On(Sub() Main.TextBox1.Text = "127.0.0.300:80")
         Assert.Equal("Can't open connection ", ClickAndAnswer(Main.Button1))

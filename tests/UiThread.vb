@@ -54,6 +54,7 @@ Public Class UiThread
                 End Function, "a message box")
         Dim text = [On](Function() CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
         Host.BeginInvoke(New Action(Sub() box.Controls.OfType(Of Button)().First(Function(b) b.Text = "OK").PerformClick()))
+        WaitFor(Function() Not Application.OpenForms.Cast(Of Form)().Contains(box), "the message box closed")
         Return text
     End Function
 End Class
