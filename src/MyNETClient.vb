@@ -71,7 +71,8 @@ Public Class MyNETClient
 
     ''' <summary>
     ''' This runs on a thread-pool thread, so the events are raised there and not on the UI thread.
-    ''' It does not call BeginReceive again, so each SendReceive yields at most one reply event.
+    ''' It calls BeginReceive again only after a one-character read, so each SendReceive yields at
+    ''' most one reply event.
     ''' </summary>
     Private Sub ReceiveCallback(ByVal ar As IAsyncResult)
         'Retrieve data from socket as client.
@@ -81,7 +82,7 @@ Public Class MyNETClient
             If bytesRead > 0 Then
                 ' There might be more data, so store the data received so far.
                 sb.Append(Encoding.ASCII.GetString(buffer, 0, bytesRead))
-                ' A one-character read is never classified, and the Clear below drops it.
+                ' A one-character read is never classified: it stays in sb and the receive goes on.
                 If sb.Length > 1 Then
                     response = sb.ToString
                     Dim value As Short = -1        'manda dati dal Modem
@@ -110,11 +111,10 @@ Public Class MyNETClient
                         value = 0
                     End If
 
+                    ' Each event carries the reply it classifies, e.g. the +CLIP text for code 4.
+                    Storage = response
                     ' string to be transmitted, not normal use
                     If value = -1 Then
-                        ' Storage changes only for unclassified text, so events with other codes
-                        ' carry the previous unclassified reply.
-                        Storage = response
                         value = 10                      ' string value
                     End If
 
@@ -127,12 +127,16 @@ Public Class MyNETClient
                         RaiseEvent NewDataReceived1(value, Storage)     'COM1 ( direction 0 )
                     End If
 
+                Else
+                    Receive(client)
+                    Exit Sub
                 End If
                 ' clear intermediate string
                 sb.Clear()
             End If
         Catch e As Exception
-            Throw e
+            ' A socket closed or reset under the receive ends it here: nothing is rethrown on this
+            ' thread-pool thread, where it would end the program.
         End Try
     End Sub
 
@@ -152,8 +156,12 @@ Public Class MyNETClient
 
     Private Sub SendCallback(ByVal ar As IAsyncResult)
         ' Complete sending the data to the remote device.
-        Dim bytesSent As Integer = client.EndSend(ar)
-        Console.WriteLine("Sent {0} bytes to server.", bytesSent)
+        Try
+            Dim bytesSent As Integer = client.EndSend(ar)
+            Console.WriteLine("Sent {0} bytes to server.", bytesSent)
+        Catch e As Exception
+            ' As in ReceiveCallback: a socket closed under the send ends it here.
+        End Try
     End Sub
 
     ' Close Socket
@@ -164,6 +172,7 @@ Public Class MyNETClient
             client.Shutdown(SocketShutdown.Both)
             client.Close()
         Catch e As Exception
+            client.Close()                  ' a dropped link fails Shutdown; the socket is still released
             Throw e
         End Try
     End Sub

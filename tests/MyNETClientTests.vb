@@ -25,9 +25,16 @@ Public Class MyNETClientTests
             Assert.Equal("AT" & vbCrLf, Text.Encoding.ASCII.GetString(buffer, 0, unit.Receive(buffer)))
             unit.Send(Text.Encoding.ASCII.GetBytes(replies(i)))
             Assert.True(Received.TryTake(got, 5000), "no event for " & replies(i))
-            Assert.Equal(codes(i), got.Item1)
+            Assert.Equal(Tuple.Create(codes(i), replies(i)), got)
         Next
-        Assert.Equal("HELLO", got.Item2)
+        ' A reply whose first byte comes alone is read on until it can be classified.
+        Net.SendReceive(client, "AT" & vbCrLf)
+        unit.Receive(buffer)
+        unit.Send(Text.Encoding.ASCII.GetBytes("O"))
+        Thread.Sleep(300)
+        unit.Send(Text.Encoding.ASCII.GetBytes("K"))
+        Assert.True(Received.TryTake(got, 5000), "no event for a split OK")
+        Assert.Equal(Tuple.Create(1S, "OK"), got)
         Net.NetClose()
         Assert.Equal(0, unit.Receive(buffer))
     End Sub
