@@ -117,12 +117,15 @@ Public Class RS232
     'data received from serial port
     'Read Serial Port: MySerialPort.ReadExisting() read messages if any
     'Obviously the most important event......this event process all the year informations
+    ' Synchronized with MyTimer_Tick: both change RSInMsg, from different threads.
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Private Sub MySerialPortDataReceived(ByVal sender As Object, ByVal e As SerialDataReceivedEventArgs) Handles MySerialPort.DataReceived
         Try
             ' LF is stripped and CR is kept, because the timer splits lines on CR alone.
             RSInMsg += MySerialPort.ReadExisting.Replace(vbLf, "")
         Catch ex As Exception
-            Throw ex
+            ' The port closed or went away under the read: nothing more to take from it.
+            Exit Sub
         End Try
 
         ' command answer
@@ -187,6 +190,7 @@ Public Class RS232
     'Close communication port
     'This is a routine invoked when exiting the program
     Sub PortClose()
+        MyTimer.Stop()                            ' PortOpen starts it again
         Try
             ' Close errors are ignored so the program can still exit.
             MySerialPort.Close()                  ' Close the Serial Port (only if is it already open!!)
@@ -198,6 +202,7 @@ Public Class RS232
 
 
     ' Raises the data events when data is received in serial buffer (up to CR)
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.Synchronized)>
     Private Sub MyTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyTimer.Elapsed
         Dim slen As Integer = 0
         ' Mono's SerialPort never raises DataReceived, so the tick hands on what the port holds.
@@ -212,7 +217,7 @@ Public Class RS232
 
             If slen <> 0 And Len(RSInMsg) > 0 Then       ' terminator found
                 ' terminatore cr digitato
-                If slen = 1 And Len(RSInMsg) > 1 Then   ' discarding char(CR) alone
+                If slen = 1 Then                        ' discarding char(CR) alone
                     RSInMsg = Mid(RSInMsg, 2)
                 ElseIf slen > 1 Then            ' chatter char found and mid substring not empty
                     ' buffer demodulation
@@ -246,11 +251,10 @@ Public Class RS232
                         retValue = 0        ' shell closed
                     End If
 
+                    ' Each event carries the line it classifies, e.g. the +CLIP text for code 4.
+                    Storage = MyInMsg
                     ' string to be transmitted, not normal use
                     If retValue = -1 Then
-                        ' Storage changes only here, so a code 4 event carries the last
-                        ' unclassified line rather than the +CLIP text.
-                        Storage = MyInMsg
                         retValue = 10           'String
                     End If
                     MyInMsg = ""          'buffer cleared

@@ -34,11 +34,16 @@ Public Class Rs232Tests
         Com.PortOpen(TestLine.Near, 9600)
         Com.SendMessage("ATE0" & vbCrLf)
         Assert.Equal("ATE0" & vbCrLf, Line.Heard())
-        Line.Far.Write(String.Join(vbCrLf, {"OK", "SHUT OK", "CONNECT OK", "CONNECT 9600", "BUSY", "NO CARRIER",
-                                             "ERROR", "+CME ERROR: 10", "CLOSED", "RING", "+CLIP: ""0123""", "HELLO"}) & vbCrLf)
-        Dim codes = Enumerable.Range(0, 12).Select(Function(i) NextEvent()).ToList()
+        Dim replies = {"OK", "SHUT OK", "CONNECT OK", "CONNECT 9600", "BUSY", "NO CARRIER",
+                       "ERROR", "+CME ERROR: 10", "CLOSED", "RING", "+CLIP: ""0123""", "HELLO"}
+        ' The first half ends in an empty line, which leaves a lone CR until the second half comes.
+        Line.Far.Write(String.Join(vbCrLf, replies.Take(6)) & vbCrLf & vbCrLf)
+        Dim codes = Enumerable.Range(0, 6).Select(Function(i) NextEvent()).ToList()
+        Line.Far.Write(String.Join(vbCrLf, replies.Skip(6)) & vbCrLf)
+        codes.AddRange(Enumerable.Range(0, 6).Select(Function(i) NextEvent()))
         Assert.Equal(New Short() {1, 1, 5, 5, 0, 0, 0, 0, 0, 3, 4, 10}, codes.Select(Function(c) c.Item1))
-        Assert.Equal(Tuple.Create(10S, "HELLO", 1), codes.Last())
+        Assert.Equal(replies, codes.Select(Function(c) c.Item2))
+        Assert.Equal(1, codes.Last().Item3)
     End Sub
 
     <Fact>
