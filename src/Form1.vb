@@ -75,7 +75,7 @@ Partial Public Class Form1
                         TextBox1.Focus()
                         Exit Sub
                     End If
-                ElseIf Not IsNumeric(v) Or CUInt(v) > 65535 Then
+                ElseIf Not IsNumeric(v) Or CDbl(v) > 65535 Or CDbl(v) < 0 Then
                     If MessageBox.Show("Check the Port number") = DialogResult.OK Then
                         TextBox1.Focus()
                         Exit Sub
@@ -97,14 +97,17 @@ Partial Public Class Form1
                 Dim mapIPEnd As New IPEndPoint(iAddress, port)
 
                 client = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
-                client.BeginConnect(mapIPEnd, AddressOf ConnectCallback, client)
-                ' Set before F1Timer.Start below, so the first tick for a TCP connect comes after
-                ' 30 s rather than 500 ms.
+                ' Started before the connect, whose callback stops it even when it ends at once. The
+                ' first tick for a TCP connect comes after 30 s rather than 500 ms.
                 F1Timer.Interval = 30000 'Time out for connecting
+                F1Timer.Start()
+                client.BeginConnect(mapIPEnd, AddressOf ConnectCallback, client)
             Else
                 MyCom.PortOpen(ComboBox2.SelectedItem, MyBaudRate)
                 MyCom.IN_BUFF = False
                 MyCom.Direction = False
+                ' A CSD, GPRS or VPN attempt leaves a longer interval; the first reply gets 500 ms.
+                F1Timer.Interval = 500
                 ' Local serial is probed with "TS". Modems get ATE0 first, and its reply starts
                 ' the step machine in MyComDataReceived.
                 If ConnType = 0 Then
@@ -114,7 +117,7 @@ Partial Public Class Form1
                 End If
             End If
             Button2.Enabled = True
-            F1Timer.Start()
+            If ConnType <> 3 Then F1Timer.Start()
         Catch ex As Exception
             If MessageBox.Show("Can't open connection ", "Error!") = DialogResult.OK Then
                 ' Form1_Load restores the 500 ms interval as well as the initial controls.
@@ -125,6 +128,8 @@ Partial Public Class Form1
     End Sub
 
     Private Sub Button2_Click(sender As System.Object, e As System.EventArgs) Handles Button2.Click
+        ' The attempt ends here, so no pending tick may resend or report no answer.
+        F1Timer.Stop()
         Try
             Select Case ConnType
                 Case 1
@@ -339,7 +344,7 @@ Partial Public Class Form1
 
     ''' <summary>
     ''' Runs on a thread-pool thread, so UI work goes through Me.Invoke. For ConnType 0 each tick
-    ''' resends a bare CRLF and rearms the one-shot timer. With the 500 ms interval from load, that
+    ''' resends a bare CRLF and rearms the one-shot timer. With the 500 ms interval from Connect, that
     ''' is three resends and a fourth tick, about 2 s, before NoAnswer.
     ''' </summary>
     Private Sub MyTimer_Tick(ByVal sender As Object, ByVal e As System.EventArgs) Handles F1Timer.Elapsed
@@ -409,6 +414,8 @@ Partial Public Class Form1
         MyCom.Direction = False
         MyNET.Direction = False
         Index = 0
+        ' The next local probe gets its full three resends.
+        MyFlag = 0
         Label1.Text = ""
         Label2.Text = ""
         Button1.Enabled = False

@@ -71,6 +71,15 @@ Public Class Form1Tests
         Return Ui.AnswerMessageBox()
     End Function
 
+    ''' <summary>A port on this machine where nothing listens.</summary>
+    Private Shared Function ClosedPort() As Integer
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim port = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
+        listener.Stop()
+        Return port
+    End Function
+
     <Fact>
     Public Sub StartListsThePortsThenVpnAndOffline()
         Dim expected = IO.Ports.SerialPort.GetPortNames().Concat({"Use VPN net", "Work offline"})
@@ -146,12 +155,47 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub LocalRsWithNoReplyResendsThreeTimesThenGivesUp()
+        ' After a refused VPN attempt: its 30 s timeout must not carry over to the local probe.
+        Pick("Use VPN net")
+        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & ClosedPort())
+        Connect()
+        Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
+        WaitForReset()
         Pick(TestLine.Near)
         Ui.On(Sub() Main.ComboBox1.SelectedIndex = 0)
         Connect()
         Assert.Equal("No answer from modem", Ui.AnswerMessageBox())
         Assert.Equal("TS" & vbCrLf & vbCrLf & vbCrLf & vbCrLf, Line.Heard())
         WaitForReset()
+    End Sub
+
+    <Fact>
+    Public Sub CancelWhileTheLocalProbeWaitsEndsItQuietly()
+        Pick(TestLine.Near)
+        Ui.On(Sub() Main.ComboBox1.SelectedIndex = 0)
+        Connect()
+        Ui.On(Sub() Main.Button2.PerformClick())
+        WaitForReset()
+        Thread.Sleep(2500)
+        Assert.False(Ui.On(Function() Application.OpenForms.Cast(Of Form)().Any(Function(f) f.GetType().Name = "MessageBoxForm")), "a message box after Cancel")
+        Assert.Equal("TS" & vbCrLf, Line.Heard())
+    End Sub
+
+    <Fact>
+    Public Sub VpnCancelBeforeTheUnitRepliesAborts()
+        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Pick("Use VPN net")
+        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+        Connect()
+        Dim unit = listener.AcceptSocket()
+        Dim buffer(99) As Byte
+        Assert.Equal("<MyCommand>TS" & vbCrLf, Text.Encoding.ASCII.GetString(buffer, 0, unit.Receive(buffer)))
+        ' Closing the socket ends the pending receive, which must not end the program.
+        Assert.Equal("User abort", ClickAndAnswer(Main.Button2))
+        WaitForReset()
+        Thread.Sleep(500)
+        listener.Stop()
     End Sub
 
     <Fact>
@@ -163,7 +207,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub IpAndPortEntryIsChecked()
         PickMethod(2)
-        For Each check In {({"127.0.0:80", "Check the IP number"}), ({"127.0.0.1:8a", "Check port number"}), ({"127.0.0.1:65536", "Check the Port number"})}
+        For Each check In {({"127.0.0:80", "Check the IP number"}), ({"127.0.0.1:8a", "Check port number"}), ({"127.0.0.1:99999999999", "Check the Port number"}), ({"127.0.0.1:-1", "Check the Port number"})}
             Ui.On(Sub() Main.TextBox1.Text = check(0))
             Assert.Equal(check(1), ClickAndAnswer(Main.Button1))
         Next
@@ -171,12 +215,8 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub VpnReportsARefusedOrUnparsableAddress()
-        Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        listener.Start()
-        Dim closedPort = CType(listener.LocalEndpoint, Net.IPEndPoint).Port
-        listener.Stop()
         Pick("Use VPN net")
-        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & closedPort)
+        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & ClosedPort())
         Connect()
         Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
         WaitForReset()
