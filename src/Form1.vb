@@ -115,9 +115,9 @@ Partial Public Class Form1
                 Else
                     MyCom.SendMessage("ATE0" & vbCrLf)
                 End If
+                F1Timer.Start()
             End If
             Button2.Enabled = True
-            If ConnType <> 3 Then F1Timer.Start()
         Catch ex As Exception
             If MessageBox.Show("Can't open connection ", "Error!") = DialogResult.OK Then
                 ' Form1_Load restores the 500 ms interval as well as the initial controls.
