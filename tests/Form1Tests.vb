@@ -57,8 +57,8 @@ Public Class Form1Tests
         Return IO.File.ReadAllLines(Environment.GetEnvironmentVariable("MODEM_LOG")).Last()
     End Function
 
-    Private Sub PickMethod(method As Integer, Optional entry As String = "")
-        Pick(ModemLine)
+    Private Sub PickMethod(method As Integer, Optional entry As String = "", Optional line As String = ModemLine)
+        Pick(line)
         Ui.On(Sub()
                   Main.ComboBox1.SelectedIndex = method
                   Main.TextBox1.Text = entry
@@ -161,8 +161,7 @@ Public Class Form1Tests
         Connect()
         Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
         WaitForReset()
-        Pick(TestLine.Near)
-        Ui.On(Sub() Main.ComboBox1.SelectedIndex = 0)
+        PickMethod(0, line:=TestLine.Near)
         Connect()
         Assert.Equal("No answer from modem", Ui.AnswerMessageBox())
         Assert.Equal("TS" & vbCrLf & vbCrLf & vbCrLf & vbCrLf, Line.Heard())
@@ -171,13 +170,12 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub CancelWhileTheLocalProbeWaitsEndsItQuietly()
-        Pick(TestLine.Near)
-        Ui.On(Sub() Main.ComboBox1.SelectedIndex = 0)
+        PickMethod(0, line:=TestLine.Near)
         Connect()
         Ui.On(Sub() Main.Button2.PerformClick())
         WaitForReset()
         Thread.Sleep(2500)
-        Assert.False(Ui.On(Function() Application.OpenForms.Cast(Of Form)().Any(Function(f) f.GetType().Name = "MessageBoxForm")), "a message box after Cancel")
+        Assert.Null(Ui.OpenMessageBox())
         Assert.Equal("TS" & vbCrLf, Line.Heard())
     End Sub
 

@@ -38,6 +38,10 @@ Public Class UiThread
         Loop
     End Sub
 
+    Public Function OpenMessageBox() As Form
+        Return [On](Function() Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm"))
+    End Function
+
     Public Function OpenForm2() As Form2
         Return [On](Function() Application.OpenForms.OfType(Of Form2)().FirstOrDefault(Function(f) f.Visible))
     End Function
@@ -49,7 +53,7 @@ Public Class UiThread
     Public Function AnswerMessageBox() As String
         Dim box As Form = Nothing
         WaitFor(Function()
-                    box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+                    box = OpenMessageBox()
                     Return box IsNot Nothing
                 End Function, "a message box")
         Dim text = [On](Function() CStr(box.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(box)))
