@@ -189,6 +189,8 @@ Public Class Form1Tests
         Dim unit = listener.AcceptSocket()
         Dim buffer(99) As Byte
         Assert.Equal("<MyCommand>TS" & vbCrLf, Text.Encoding.ASCII.GetString(buffer, 0, unit.Receive(buffer)))
+        ' The unit has the probe before its receive starts; a user's Cancel comes after that.
+        Thread.Sleep(500)
         ' Closing the socket ends the pending receive, which must not end the program.
         Assert.Equal("User abort", ClickAndAnswer(Main.Button2))
         WaitForReset()
