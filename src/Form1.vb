@@ -48,7 +48,7 @@ Partial Public Class Form1
                 Dim v As String
                 For i As Integer = 1 To NUMax
                     Dim y As UShort
-                    If i < 4 Then
+                    If i < NUMax Then
                         y = InStr(lindex, TextBox1.Text, ".")
                     Else
                         y = InStr(lindex, TextBox1.Text, ":")
