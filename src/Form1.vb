@@ -61,7 +61,7 @@ Partial Public Class Form1
                     End If
                     lindex = y + 1
                 Next
-                pindex = InStr(TextBox1.Text.ToString, ":")
+                pindex = InStr(TextBox1.Text, ":")
                 IP = Mid(TextBox1.Text, 1, (pindex - 1))
                 v = Mid(TextBox1.Text, (pindex + 1))
                 If Not IsNumeric(v) Then
@@ -265,7 +265,7 @@ Partial Public Class Form1
                         F1Timer.Stop()
                         Thread.Sleep(50)
                         Try
-                            MyCom.SendMessage("ATD" + TextBox1.Text.ToString + vbCrLf)
+                            MyCom.SendMessage("ATD" + TextBox1.Text + vbCrLf)
                             F1Timer.Interval = 30000 ' Time out for connecting is 30 seconds
                             F1Timer.Start()
                         Catch ex As Exception

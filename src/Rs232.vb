@@ -97,8 +97,7 @@ Public Class RS232
         Try
             With MySerialPort
                 .PortName = Name                  'Name of the serial port,,
-                ' For example, a BRset of 9600 gives a BaudRate of 9600.
-                .BaudRate = CInt(BRset.ToString)      'Speed of Baud, es 9.600, 57.600 etc.
+                .BaudRate = CInt(BRset)               'Speed of Baud, es 9.600, 57.600 etc.
                 .Parity = Parity.None           'Type of Parity
                 .DataBits = 8                   'Number of bit (7 or 8)
                 .StopBits = StopBits.One        'Type of StopBits.One or StopBits.Two
