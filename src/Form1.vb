@@ -93,15 +93,14 @@ Partial Public Class Form1
                 ' Parse throws on a malformed address, which the catch reports before reloading
                 ' the form. For ConnType 2 the address is not parsed here; it goes to the modem as
                 ' text.
-                Dim iAddress As IPAddress = IPAddress.Parse(IP)
-                Dim mapIPEnd As New IPEndPoint(iAddress, port)
+                Dim remoteEndPoint As New IPEndPoint(IPAddress.Parse(IP), port)
 
                 client = New Socket(AddressFamily.InterNetwork, SocketType.Stream, ProtocolType.Tcp)
                 ' Started before the connect, whose callback stops it even when it ends at once. The
                 ' first tick for a TCP connect comes after 30 s rather than 500 ms.
                 F1Timer.Interval = 30000 'Time out for connecting
                 F1Timer.Start()
-                client.BeginConnect(mapIPEnd, AddressOf ConnectCallback, client)
+                client.BeginConnect(remoteEndPoint, AddressOf ConnectCallback, client)
             Else
                 MyCom.PortOpen(ComboBox2.SelectedItem, MyBaudRate)
                 MyCom.IN_BUFF = False
