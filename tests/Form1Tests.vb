@@ -57,6 +57,12 @@ Public Class Form1Tests
         Return IO.File.ReadAllLines(Environment.GetEnvironmentVariable("MODEM_LOG")).Last()
     End Function
 
+    ''' <summary>Picks "Use VPN net" and types the IP:Port entry.</summary>
+    Private Sub PickVpn(entry As String)
+        Pick("Use VPN net")
+        Ui.On(Sub() Main.TextBox1.Text = entry)
+    End Sub
+
     Private Sub PickMethod(method As Integer, Optional entry As String = "", Optional line As String = ModemLine)
         Pick(line)
         Ui.On(Sub()
@@ -144,8 +150,7 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub VpnProbesTheUnitThenCancelAborts()
-        Pick("Use VPN net")
-        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & NetworkPort)
+        PickVpn("127.0.0.1:" & NetworkPort)
         Connect()
         Dim second = WaitForForm2()
         Assert.Equal(CUShort(3), second.ConnectionType)
@@ -156,8 +161,7 @@ Public Class Form1Tests
     <Fact>
     Public Sub LocalRsWithNoReplyResendsThreeTimesThenGivesUp()
         ' After a refused VPN attempt: its 30 s timeout must not carry over to the local probe.
-        Pick("Use VPN net")
-        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & ClosedPort())
+        PickVpn("127.0.0.1:" & ClosedPort())
         Connect()
         Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
         WaitForReset()
@@ -183,8 +187,7 @@ Public Class Form1Tests
     Public Sub VpnCancelBeforeTheUnitRepliesAborts()
         Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         listener.Start()
-        Pick("Use VPN net")
-        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+        PickVpn("127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
         Connect()
         Dim unit = listener.AcceptSocket()
         Dim buffer(99) As Byte
@@ -215,13 +218,11 @@ Public Class Form1Tests
 
     <Fact>
     Public Sub VpnReportsARefusedOrUnparsableAddress()
-        Pick("Use VPN net")
-        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.1:" & ClosedPort())
+        PickVpn("127.0.0.1:" & ClosedPort())
         Connect()
         Assert.Equal("Can't connect to IP", Ui.AnswerMessageBox())
         WaitForReset()
-        Pick("Use VPN net")
-        Ui.On(Sub() Main.TextBox1.Text = "127.0.0.300:80")
+        PickVpn("127.0.0.300:80")
         Assert.Equal("Can't open connection ", ClickAndAnswer(Main.Button1))
     End Sub
 End Class
